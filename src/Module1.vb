@@ -357,17 +357,17 @@ Module Module1
                 Dim del_shen As String = ""
                 getApiAddress(del, del_qu, del_city, del_shen)
 
-                getApiAddress(pol, pol_qu, pol_city, pol_shen)
                 Dim from_city As String = dr_temp("FROM_CITY").ToString
                 Dim from_qu As String = ""
                 Dim from_shen As String = ""
                 Dim from_city2 As String = ""
-                getApiAddress(del, del_qu, del_city, del_shen)
+                getApiAddress(from_city, from_qu, from_city2, from_shen)
 
                 Dim to_city As String = dr_temp("TO_CITY").ToString
                 Dim to_qu As String = ""
                 Dim to_shen As String = ""
                 Dim to_city2 As String = ""
+                getApiAddress(to_city, to_qu, to_city2, to_shen)
 
                 '查找该地点的合同规则：
                 Dim dv_rule = New DataView(ds_contract.Tables("S_CONTRACT_RULE"))
