@@ -1110,7 +1110,7 @@ Module Module1
         Else '需要调用百度api 查询该地址内容
 
             Dim ak As String = CTMS.Common.CommonHelper.GetGmConfig(CTMS.Common.GmConfig.POL_API_KEY)
-            Dim uri2 As New Uri("https://api.map.baidu.com/place/v2/suggestion?query=" & address & "&region=一&city_limit=false&output=json&ak=" & ak)
+            Dim uri2 As New Uri(CTMS.Common.CommonHelper.GetGmConfig(CTMS.Common.GmConfig.POL_API_URL) & "/place/v2/suggestion?query=" & address & "&region=一&city_limit=false&output=json&ak=" & ak)
             Dim Req2 As System.Net.HttpWebRequest = Net.WebRequest.CreateDefault(uri2)
             Req2.Method = "GET"
             ' GetResponse throws on a failed request. The exception leaves this method and ends
@@ -1170,7 +1170,7 @@ Module Module1
                 ' count equals the number of entries in city_s, so the progress line ends at
                 ' count/count.
                 Console.WriteLine(i + 1 & "/" & count)
-                Dim uri2 As New Uri("https://api.map.baidu.com/place/v2/suggestion?query=" & city_s(i) & "&region=一&city_limit=false&output=json&ak=" & ak)
+                Dim uri2 As New Uri(CTMS.Common.CommonHelper.GetGmConfig(CTMS.Common.GmConfig.POL_API_URL) & "/place/v2/suggestion?query=" & city_s(i) & "&region=一&city_limit=false&output=json&ak=" & ak)
                 Dim Req2 As System.Net.HttpWebRequest = Net.WebRequest.CreateDefault(uri2)
                 Req2.Method = "GET"
                 Dim Res2 As System.Net.HttpWebResponse = Req2.GetResponse()

@@ -5,6 +5,7 @@ Imports TMS.GUI.LogixConnector
 Namespace CTMS.Common
     Public Enum GmConfig
         POL_API_KEY
+        POL_API_URL
     End Enum
 
     Public Class CommonHelper
