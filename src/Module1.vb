@@ -76,6 +76,7 @@ Module Module1
 
             If Not dr("PLAN_SQL").ToString = "" Then
                 UIProxy.ExeSql(dr("PLAN_SQL").ToString)
+                exeLog(dr("PLAN_SQL").ToString)
             End If
 
 
