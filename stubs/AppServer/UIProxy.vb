@@ -40,19 +40,23 @@ Namespace TMS.GUI.LogixConnector
             End Using
         End Sub
 
-        Public Shared Function GetSingleValBySQL(ByVal sql As String) As String
+        Private Shared Function Scalar(ByVal sql As String) As Object
             Using conn = Open(), cmd As New MySqlCommand(sql, conn)
-                Dim value = cmd.ExecuteScalar()
-                Return If(value Is Nothing, "", value.ToString())
+                Return cmd.ExecuteScalar()
             End Using
         End Function
 
+        Public Shared Function GetSingleValBySQL(ByVal sql As String) As String
+            Dim value = Scalar(sql)
+            Return If(value Is Nothing, "", value.ToString())
+        End Function
+
         Public Shared Function GetPKID() As Long
-            Return CLng(GetSingleValBySQL("select nextval(PK_ID)"))
+            Return CLng(Scalar("select nextval(PK_ID)"))
         End Function
 
         Public Shared Function GetAppServerDateTime() As DateTime
-            Return CDate(GetSingleValBySQL("select sysdate()"))
+            Return CDate(Scalar("select sysdate()"))
         End Function
 
         ' Saves each table into the database table of its name in one transaction: modified rows by
