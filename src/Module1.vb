@@ -1119,10 +1119,14 @@ Module Module1
             Dim Res2 As System.Net.HttpWebResponse = Req2.GetResponse()
             Dim resStream2 As System.IO.Stream = Res2.GetResponseStream
             Dim resReader2 As New System.IO.StreamReader(resStream2)
-            Dim Res2str As String = resReader2.ReadToEnd()
+            Dim Res2str As String
+            Try
+                Res2str = resReader2.ReadToEnd()
+            Finally
+                resStream2.Close()
+            End Try
             Dim myJavaScriptSerializer As New System.Web.Script.Serialization.JavaScriptSerializer()
             Dim resJson As Dictionary(Of String, Object) = myJavaScriptSerializer.DeserializeObject(Res2str)
-            resStream2.Close()
             ' Only a reply with status "0" and at least one result is used. Otherwise the ByRef
             ' outputs keep the values passed in.
             If resJson("status").ToString = "0" AndAlso resJson("result").length > 0 Then
@@ -1177,10 +1181,14 @@ Module Module1
                 Dim Res2 As System.Net.HttpWebResponse = Req2.GetResponse()
                 Dim resStream2 As System.IO.Stream = Res2.GetResponseStream
                 Dim resReader2 As New System.IO.StreamReader(resStream2)
-                Dim Res2str As String = resReader2.ReadToEnd()
+                Dim Res2str As String
+                Try
+                    Res2str = resReader2.ReadToEnd()
+                Finally
+                    resStream2.Close()
+                End Try
                 Dim myJavaScriptSerializer As New System.Web.Script.Serialization.JavaScriptSerializer()
                 Dim resJson As Dictionary(Of String, Object) = myJavaScriptSerializer.DeserializeObject(Res2str)
-                resStream2.Close()
                 ' Only successful lookups are stored here. A city the service cannot resolve stays
                 ' outside S_API_ADDRESS and is queried again on every run.
                 If resJson("status").ToString = "0" AndAlso resJson("result").length > 0 Then
