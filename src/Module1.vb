@@ -1,4 +1,3 @@
-Imports System.IO.File
 Imports TMS.GUI.LogixConnector
 Imports System.Data
 Imports CTMS.Common.CommonHelper
@@ -56,14 +55,14 @@ Module Module1
     Private Sub exeLog(ByVal sql As String)
         Dim ds As DataSet
         ' 1=0 returns no rows, only the column layout, so NewRow gets the columns of S_SQL_LOG.
-        ds = TMS.GUI.LogixConnector.UIProxy.ExecuteQuery("CommonBiz", "GetDataBySql", New Object() {"select * from S_SQL_LOG where 1=0"})
+        ds = UIProxy.ExecuteQuery("CommonBiz", "GetDataBySql", New Object() {"select * from S_SQL_LOG where 1=0"})
         ds.Tables(0).TableName = "S_SQL_LOG"
         Dim dr As DataRow = ds.Tables(0).NewRow()
         dr("INTER_ID") = UIProxy.GetPKID()
         dr("CREATE_DATE") = Date.Now
         dr("MY_SQL") = sql
         ds.Tables(0).Rows.Add(dr)
-        TMS.GUI.LogixConnector.UIProxy.UpdateDataSet(ds)
+        UIProxy.UpdateDataSet(ds)
     End Sub
     ''' <summary>
     ''' Runs the stored statements in SEQ order and skips empty PLAN_SQL values. If one statement
@@ -89,7 +88,7 @@ Module Module1
             ' are processed. AR_AP = 1 selects payable contracts here, and exeFreightAR uses AR_AP
             ' = 0.
             Dim sql As String = "select * from S_CONTRACT WHERE B_AUTO =1 AND AR_AP = 1 and status = '已审核' and BEGIN_DATE is not null and END_DATE IS NOT NULL"
-            Dim ds_contract As DataSet = TMS.GUI.LogixConnector.UIProxy.ExecuteQuery("CommonBiz", "GetDataBySql", New Object() {sql})
+            Dim ds_contract As DataSet = UIProxy.ExecuteQuery("CommonBiz", "GetDataBySql", New Object() {sql})
             For Each dr As DataRow In ds_contract.Tables(0).Rows
                 Dim group_name As String = dr("SUPPLIER").ToString
                 If group_name = "" Then
@@ -110,7 +109,7 @@ Module Module1
                     ' therefore stays at index 0, which RunData and RunData2 read as Tables(0).
                     ' UpdateUnitRate adds its log rows to this table so they go out in the same
                     ' UpdateDataSet call.
-                    ds.Merge(TMS.GUI.LogixConnector.UIProxy.GetDataSet("S_AUTO_LOG", " and 1=0").Tables(0))
+                    ds.Merge(UIProxy.GetDataSet("S_AUTO_LOG", " and 1=0").Tables(0))
                     Console.WriteLine("ap 合同" & ds.Tables(0).Rows.Count)
                     RunData2()
                     UpdateUnitRateAp()
@@ -130,7 +129,7 @@ Module Module1
         Try
 
             Dim sql As String = "select * from S_CONTRACT WHERE B_AUTO =1 AND AR_AP = 0 and status = '已审核' and BEGIN_DATE is not null and END_DATE IS NOT NULL"
-            Dim ds_contract As DataSet = TMS.GUI.LogixConnector.UIProxy.ExecuteQuery("CommonBiz", "GetDataBySql", New Object() {sql})
+            Dim ds_contract As DataSet = UIProxy.ExecuteQuery("CommonBiz", "GetDataBySql", New Object() {sql})
             For Each dr As DataRow In ds_contract.Tables(0).Rows
                 Dim client_name As String = dr("CUSTOMER").ToString
                 If client_name = "" Then
@@ -147,7 +146,7 @@ Module Module1
 
                     Dim sql1 As String = UIProxy.GetSingleValBySQL("select BIZ_SQL from grid_biz_type where biz_type = '运费结算'")
                     ds = getGridData(sql1, sql2, "IFM_PRE_LIST")
-                    ds.Merge(TMS.GUI.LogixConnector.UIProxy.GetDataSet("S_AUTO_LOG", " and 1=0").Tables(0))
+                    ds.Merge(UIProxy.GetDataSet("S_AUTO_LOG", " and 1=0").Tables(0))
                     Console.WriteLine(ds.Tables(0).Rows.Count)
                     RunData()
                     UpdateUnitRate()
@@ -1110,8 +1109,8 @@ Module Module1
 
         Else '需要调用百度api 查询该地址内容
 
-            Dim ak As String = CTMS.Common.CommonHelper.GetGmConfig(CTMS.Common.GmConfig.POL_API_KEY)
-            Dim uri2 As New Uri(CTMS.Common.CommonHelper.GetGmConfig(CTMS.Common.GmConfig.POL_API_URL) & "/place/v2/suggestion?query=" & address & "&region=一&city_limit=false&output=json&ak=" & ak)
+            Dim ak As String = GetGmConfig(CTMS.Common.GmConfig.POL_API_KEY)
+            Dim uri2 As New Uri(GetGmConfig(CTMS.Common.GmConfig.POL_API_URL) & "/place/v2/suggestion?query=" & address & "&region=一&city_limit=false&output=json&ak=" & ak)
             Dim Req2 As System.Net.HttpWebRequest = Net.WebRequest.CreateDefault(uri2)
             Req2.Method = "GET"
             ' GetResponse throws on a failed request. The exception leaves this method and ends
@@ -1170,12 +1169,12 @@ Module Module1
                 Array.Resize(city_s, city_s.Length + 1)
                 city_s(city_s.Length - 1) = dr("TO_CITY").ToString
             Next
-            Dim ak As String = CTMS.Common.CommonHelper.GetGmConfig(CTMS.Common.GmConfig.POL_API_KEY)
+            Dim ak As String = GetGmConfig(CTMS.Common.GmConfig.POL_API_KEY)
             For i As Integer = 0 To city_s.Count - 1
                 ' count equals the number of entries in city_s, so the progress line ends at
                 ' count/count.
                 Console.WriteLine(i + 1 & "/" & count)
-                Dim uri2 As New Uri(CTMS.Common.CommonHelper.GetGmConfig(CTMS.Common.GmConfig.POL_API_URL) & "/place/v2/suggestion?query=" & city_s(i) & "&region=一&city_limit=false&output=json&ak=" & ak)
+                Dim uri2 As New Uri(GetGmConfig(CTMS.Common.GmConfig.POL_API_URL) & "/place/v2/suggestion?query=" & city_s(i) & "&region=一&city_limit=false&output=json&ak=" & ak)
                 Dim Req2 As System.Net.HttpWebRequest = Net.WebRequest.CreateDefault(uri2)
                 Req2.Method = "GET"
                 Dim Res2 As System.Net.HttpWebResponse = Req2.GetResponse()
