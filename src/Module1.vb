@@ -315,10 +315,8 @@ Module Module1
         '获取合同规则
         Dim ds_contract As DataSet = UIProxy.GetDataSet("S_CONTRACT", " AND CONTRACT_ID =" & currContractID)
         ds_contract.Merge(UIProxy.GetDataSet("S_CONTRACT_RULE", " AND CONTRACT_ID =" & currContractID).Tables(0))
-        Dim i As Integer = 0
         Try
             For Each dr_temp As DataRow In dt.Rows
-                i = i + 1
 
                 ' The contract is read by CONTRACT_ID and is expected to return a row. If it
                 ' returns none, Rows(0) throws and the catch below leaves every combo of this
@@ -726,7 +724,6 @@ Module Module1
             ' combos of this contract. Combos already priced keep their values, and UpdateUnitRate
             ' still runs for them.
             UIProxy.ExeSql("insert into s_error values(PK_ID.NEXTVAL,SYSDATE,'客户合同" & SqlStr(ex.Message) & "')")
-        Finally
         End Try
 
     End Sub
@@ -747,11 +744,9 @@ Module Module1
         '获取合同规则
         Dim ds_contract As DataSet = UIProxy.GetDataSet("S_CONTRACT", " AND CONTRACT_ID =" & currContractID)
         ds_contract.Merge(UIProxy.GetDataSet("S_CONTRACT_RULE", " AND CONTRACT_ID =" & currContractID).Tables(0))
-        Dim i As Integer = 0
         Try
 
             For Each dr_temp As DataRow In dt.Rows
-                i = i + 1
 
                 ' The supplier contract is read by CONTRACT_ID and is expected to return a row.
                 ' Rows(0) throws if it returns none.
@@ -1093,7 +1088,6 @@ Module Module1
 
         Catch ex As Exception
             UIProxy.ExeSql("insert into s_error values(PK_ID.NEXTVAL,SYSDATE,'供应商合同" & SqlStr(ex.Message) & "')")
-        Finally
         End Try
 
     End Sub
