@@ -322,8 +322,8 @@ Module Module1
                 ' returns none, Rows(0) throws and the catch below leaves every combo of this
                 ' contract unpriced.
                 Dim dr_parent = ds_contract.Tables("S_CONTRACT").Rows(0)
-                Dim car_brand1 = dr_temp("BRAND").ToString
-                Dim car_brand2 = dr_parent("BRAND").ToString
+                Dim car_brand = dr_temp("BRAND").ToString
+                Dim contract_brands = dr_parent("BRAND").ToString
                 Dim car_model = dr_temp("CAR_MODEL").ToString
                 Dim client_name As String = dr_parent("CUSTOMER").ToString
                 ' The contract CUSTOMER must equal the combo's customer exactly. If it does not,
@@ -335,7 +335,7 @@ Module Module1
                 ' The contract BRAND is a "/"-separated list matched element by element, with
                 ' ordinal case-sensitive equality. For example, "X/Y" accepts X or Y but not "x".
                 ' "X / Y" splits into "X " and " Y", so it accepts neither.
-                If Not car_brand2.Split("/").Contains(car_brand1) Then
+                If Not contract_brands.Split("/").Contains(car_brand) Then
                     '合同不包含该车型品牌
                     Continue For
                 End If
@@ -390,7 +390,7 @@ Module Module1
 
                             If client_name = dr_temp("CUSTOMER").ToString Then
                                 '匹配合同客户 
-                                If dr_rule("BRAND").ToString.Split("/").Contains(car_brand1) Then
+                                If dr_rule("BRAND").ToString.Split("/").Contains(car_brand) Then
                                     ' An empty rule CAR_MODEL accepts every model of the listed
                                     ' brands. A non-empty one is a "/"-separated list.
                                     If dr_rule("CAR_MODEL").ToString <> "" Then
@@ -414,7 +414,7 @@ Module Module1
 
                             If client_name = dr_temp("CUSTOMER").ToString Then
                                 '匹配合同客户 
-                                If dr_rule("BRAND").ToString.Split("/").Contains(car_brand1) Then
+                                If dr_rule("BRAND").ToString.Split("/").Contains(car_brand) Then
                                     If dr_rule("CAR_MODEL").ToString <> "" Then
                                         If Not dr_rule("CAR_MODEL").ToString.Split("/").Contains(car_model) Then
                                             Continue For
@@ -436,7 +436,7 @@ Module Module1
 
                             If client_name = dr_temp("CUSTOMER").ToString Then
                                 '匹配合同客户 
-                                If dr_rule("BRAND").ToString.Split("/").Contains(car_brand1) Then
+                                If dr_rule("BRAND").ToString.Split("/").Contains(car_brand) Then
                                     If dr_rule("CAR_MODEL").ToString <> "" Then
                                         If Not dr_rule("CAR_MODEL").ToString.Split("/").Contains(car_model) Then
                                             Continue For
@@ -459,7 +459,7 @@ Module Module1
 
                             If client_name = dr_temp("CUSTOMER").ToString Then
                                 '匹配合同客户 
-                                If dr_rule("BRAND").ToString.Split("/").Contains(car_brand1) Then
+                                If dr_rule("BRAND").ToString.Split("/").Contains(car_brand) Then
                                     If dr_rule("CAR_MODEL").ToString <> "" Then
                                         If Not dr_rule("CAR_MODEL").ToString.Split("/").Contains(car_model) Then
                                             Continue For
@@ -751,21 +751,21 @@ Module Module1
                 ' The supplier contract is read by CONTRACT_ID and is expected to return a row.
                 ' Rows(0) throws if it returns none.
                 Dim dr_parent = ds_contract.Tables("S_CONTRACT").Rows(0)
-                Dim car_brand1 = dr_temp("BRAND").ToString
-                Dim car_brand2 = dr_parent("BRAND").ToString
+                Dim car_brand = dr_temp("BRAND").ToString
+                Dim contract_brands = dr_parent("BRAND").ToString
                 Dim car_model = dr_temp("CAR_MODEL").ToString
                 Dim client_name As String = dr_temp("CUSTOMER").ToString
-                Dim suppiler_name As String = dr_parent("SUPPLIER").ToString
+                Dim supplier_name As String = dr_parent("SUPPLIER").ToString
 
                 ' A non-empty SUPPLIER, including 全部, must equal the combo's GROUP_NAME. An empty
                 ' SUPPLIER lets every group through.
-                If suppiler_name <> "" OrElse suppiler_name = "全部" Then
+                If supplier_name <> "" OrElse supplier_name = "全部" Then
                     '合同不包含该客户
-                    If suppiler_name <> dr_temp("GROUP_NAME").ToString Then
+                    If supplier_name <> dr_temp("GROUP_NAME").ToString Then
                         Continue For
                     End If
                 End If
-                If Not car_brand2.Split("/").Contains(car_brand1) Then
+                If Not contract_brands.Split("/").Contains(car_brand) Then
                     '合同不包含该车型品牌
                     Continue For
                 End If
@@ -818,7 +818,7 @@ Module Module1
                             ' any customer.
                             If dr_rule("CUSTOMER").ToString.Split("/").Contains(client_name) OrElse dr_rule("CUSTOMER").ToString = "" Then
                                 '匹配合同客户 
-                                If dr_rule("BRAND").ToString.Split("/").Contains(car_brand1) Then
+                                If dr_rule("BRAND").ToString.Split("/").Contains(car_brand) Then
                                     If dr_rule("CAR_MODEL").ToString <> "" Then
                                         If Not dr_rule("CAR_MODEL").ToString.Split("/").Contains(car_model) Then
                                             Continue For
@@ -837,7 +837,7 @@ Module Module1
                         If pol_qu = dr_rule("POL_DISTRICT").ToString OrElse from_qu = dr_rule("POL_DISTRICT").ToString Then
 
                             If dr_rule("CUSTOMER").ToString.Split("/").Contains(client_name) OrElse dr_rule("CUSTOMER").ToString = "" Then '匹配合同客户
-                                If dr_rule("BRAND").ToString.Split("/").Contains(car_brand1) Then
+                                If dr_rule("BRAND").ToString.Split("/").Contains(car_brand) Then
                                     If dr_rule("CAR_MODEL").ToString <> "" Then
                                         If Not dr_rule("CAR_MODEL").ToString.Split("/").Contains(car_model) Then
                                             Continue For
@@ -855,7 +855,7 @@ Module Module1
                         If pol_city = dr_rule("POL_CITY").ToString OrElse from_city2 = dr_rule("POL_CITY").ToString Then
                             If dr_rule("CUSTOMER").ToString.Split("/").Contains(client_name) OrElse dr_rule("CUSTOMER").ToString = "" Then
                                 '匹配合同客户 
-                                If dr_rule("BRAND").ToString.Split("/").Contains(car_brand1) Then
+                                If dr_rule("BRAND").ToString.Split("/").Contains(car_brand) Then
                                     If dr_rule("CAR_MODEL").ToString <> "" Then
                                         If Not dr_rule("CAR_MODEL").ToString.Split("/").Contains(car_model) Then
                                             Continue For
@@ -873,7 +873,7 @@ Module Module1
                     If dr_rule("POL_LEVEL").ToString = "省" Then   '匹配省份的起运地
                         If pol_shen = dr_rule("POL_PROVINCE").ToString OrElse from_shen = dr_rule("POL_PROVINCE").ToString Then
                             If dr_rule("CUSTOMER").ToString.Split("/").Contains(client_name) OrElse dr_rule("CUSTOMER").ToString = "" Then
-                                If dr_rule("BRAND").ToString.Split("/").Contains(car_brand1) Then
+                                If dr_rule("BRAND").ToString.Split("/").Contains(car_brand) Then
                                     If dr_rule("CAR_MODEL").ToString <> "" Then
                                         If Not dr_rule("CAR_MODEL").ToString.Split("/").Contains(car_model) Then
                                             Continue For
@@ -1202,11 +1202,11 @@ Module Module1
         '判断列是否添加
         sql = "SELECT COUNT(*) FROM USER_TAB_COLUMNS WHERE TABLE_NAME = 'IFM_PRE_LIST' AND COLUMN_NAME='FROM_SHEN'"
         ' The count comes back as text, and "1" means the column exists.
-        Dim nums As String = UIProxy.GetSingleValBySQL(sql)
+        Dim from_shen_count As String = UIProxy.GetSingleValBySQL(sql)
 
         sql = "SELECT COUNT(*) FROM USER_TAB_COLUMNS WHERE TABLE_NAME = 'IFM_PRE_LIST' AND COLUMN_NAME='SHEN'"
-        Dim nums2 As String = UIProxy.GetSingleValBySQL(sql)
-        If nums = "1" Then
+        Dim shen_count As String = UIProxy.GetSingleValBySQL(sql)
+        If from_shen_count = "1" Then
             ' The UPDATE has no WHERE, so every row is rewritten. A row whose FROM_CITY has no
             ' S_API_ADDRESS entry gets NULL. rownum = 1 keeps the subquery to one row when an
             ' address has several cache rows.
@@ -1221,7 +1221,7 @@ Module Module1
         End If
 
         ' SHEN is updated only if it already exists. It is never added here.
-        If nums2 = "1" Then
+        If shen_count = "1" Then
             ' There is no WHERE here either, so rows whose TO_CITY is not cached get NULL.
             sql = "UPDATE IFM_PRE_LIST SET SHEN=(SELECT SHEN FROM S_API_ADDRESS WHERE ADDRESS=IFM_PRE_LIST.TO_CITY and rownum = 1)"
             UIProxy.ExeSql(sql)
