@@ -1092,14 +1092,14 @@ Module Module1
 
     End Sub
 
-    Public Sub getApiAddress(ByVal address As String, ByRef pol_qu As String, ByRef pol_city As String, ByRef pol_shen As String)
+    Public Sub getApiAddress(ByVal address As String, ByRef qu As String, ByRef city As String, ByRef shen As String)
         ' The cache is checked first. When an address has several rows, the first row returned is
         ' used.
         Dim dt = UIProxy.GetDataSet("S_API_ADDRESS", " and ADDRESS='" & SqlStr(address) & "'").Tables(0)
         If dt.Rows.Count > 0 Then
-            pol_shen = dt.Rows(0)("SHEN").ToString
-            pol_city = dt.Rows(0)("CITY").ToString
-            pol_qu = dt.Rows(0)("QU").ToString
+            shen = dt.Rows(0)("SHEN").ToString
+            city = dt.Rows(0)("CITY").ToString
+            qu = dt.Rows(0)("QU").ToString
 
         Else '需要调用百度api 查询该地址内容
 
@@ -1126,9 +1126,9 @@ Module Module1
 
                 ' Only the first suggestion is taken, so an ambiguous address resolves to whatever
                 ' the service ranks first.
-                pol_shen = resJson("result")(0)("province")
-                pol_city = resJson("result")(0)("city")
-                pol_qu = resJson("result")(0)("district")
+                shen = resJson("result")(0)("province")
+                city = resJson("result")(0)("city")
+                qu = resJson("result")(0)("district")
             End If
 
             ' This row is written whether or not the service returned a result. On a failed lookup
@@ -1136,7 +1136,7 @@ Module Module1
             ' then hit this cache row and never query the service for that address again while the
             ' row exists.
             Dim sql As String = "INSERT INTO S_API_ADDRESS COLUMNS(INTER_ID,ADDRESS,QU,CITY,SHEN) " _
-                & "VALUES(PK_ID.NEXTVAL,'" & SqlStr(address) & "','" & SqlStr(pol_qu) & "','" & SqlStr(pol_city) & "','" & SqlStr(pol_shen) & "') "
+                & "VALUES(PK_ID.NEXTVAL,'" & SqlStr(address) & "','" & SqlStr(qu) & "','" & SqlStr(city) & "','" & SqlStr(shen) & "') "
             UIProxy.ExeSql(sql)
         End If
     End Sub
@@ -1185,14 +1185,14 @@ Module Module1
                 ' Only successful lookups are stored here. A city the service cannot resolve stays
                 ' outside S_API_ADDRESS and is queried again on every run.
                 If resJson("status").ToString = "0" AndAlso resJson("result").length > 0 Then
-                    Dim pol_qu As String
-                    Dim pol_city As String
-                    Dim pol_shen As String
-                    pol_shen = resJson("result")(0)("province")
-                    pol_city = resJson("result")(0)("city")
-                    pol_qu = resJson("result")(0)("district")
+                    Dim qu As String
+                    Dim city As String
+                    Dim shen As String
+                    shen = resJson("result")(0)("province")
+                    city = resJson("result")(0)("city")
+                    qu = resJson("result")(0)("district")
                     Dim sql3 As String = "INSERT INTO S_API_ADDRESS COLUMNS(INTER_ID,ADDRESS,QU,CITY,SHEN) " _
-                        & "VALUES(PK_ID.NEXTVAL,'" & SqlStr(city_s(i)) & "','" & SqlStr(pol_qu) & "','" & SqlStr(pol_city) & "','" & SqlStr(pol_shen) & "') "
+                        & "VALUES(PK_ID.NEXTVAL,'" & SqlStr(city_s(i)) & "','" & SqlStr(qu) & "','" & SqlStr(city) & "','" & SqlStr(shen) & "') "
                     UIProxy.ExeSql(sql3)
                 End If
             Next
