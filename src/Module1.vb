@@ -84,9 +84,8 @@ Module Module1
     Public Sub exeFreightAP()
         Try
 
-            ' Only automatic receivable contracts with the status literal shown and both dates set
-            ' are processed. AR_AP = 1 selects payable contracts here, and exeFreightAR uses AR_AP
-            ' = 0.
+            ' Only automatic payable contracts with the status literal shown and both dates set are
+            ' processed. AR_AP = 1 selects payable contracts here, and exeFreightAR uses AR_AP = 0.
             Dim sql As String = "select * from S_CONTRACT WHERE B_AUTO =1 AND AR_AP = 1 and status = '已审核' and BEGIN_DATE is not null and END_DATE IS NOT NULL"
             Dim ds_contract As DataSet = UIProxy.ExecuteQuery("CommonBiz", "GetDataBySql", New Object() {sql})
             For Each dr As DataRow In ds_contract.Tables(0).Rows
